@@ -1112,18 +1112,18 @@ Public Class MpsseI2cNotify
 
     Private Sub ScanWorker_DoWork(ByVal sender As Object, e As DoWorkEventArgs) Handles ScanWorker.DoWork
         ' Probes every 7-bit address, 0 to 127. An address counts as found when a one-byte read
-        ' succeeds. If the read throws NullReferenceException, a one-byte write is tried instead.
-        ' Any other exception from the read ends the scan, and any other exception from the write
-        ' is rethrown out of DoWork.
+        ' succeeds. If the read throws MpsseException (no device acknowledged), a one-byte write
+        ' is tried instead. Any other exception from the read ends the scan, and any other
+        ' exception from the write is rethrown out of DoWork.
         For addr As Integer = 0 To 127
             Try
                 Me.Read(addr, 1, I2C_TRANSFER_OPTIONS.START_BIT Or I2C_TRANSFER_OPTIONS.STOP_BIT)
                 ScanWorker.ReportProgress(addr)
-            Catch ex As NullReferenceException
+            Catch ex As MpsseException
                 Try
                     Me.Write(addr, New Byte(0) {}, I2C_TRANSFER_OPTIONS.START_BIT Or I2C_TRANSFER_OPTIONS.STOP_BIT)
                     ScanWorker.ReportProgress(addr)
-                Catch ex2 As NullReferenceException
+                Catch ex2 As MpsseException
                 Catch ex2 As Exception
                     Throw
                 End Try
@@ -1263,7 +1263,7 @@ Public Class MpsseI2cNotify
         End Set
     End Property
 
-    Friend Overrides Sub DeleteConfiguration(ByVal title As String)
+    Friend Overrides Sub CreateNewScript(ByVal title As String)
         If Not String.IsNullOrEmpty(title) Then
             AppSettings.ScriptRepository.AddScript(title, MpsseBase.DeviceWorkingMode.I2c)
             Status = String.Format("New script ({0}) has been added.", title)
@@ -1279,7 +1279,7 @@ Public Class MpsseI2cNotify
         End If
     End Sub
 
-    Friend Overrides Sub unblcN4jGb()
+    Friend Overrides Sub AddCurrentConfigurationToScript()
         If CurrentScript IsNot Nothing Then
             Dim configwin As New ScriptParamsWindow
             configwin.ShowDialog()

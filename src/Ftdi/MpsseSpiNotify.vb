@@ -837,17 +837,17 @@ Public Class MpsseSpiNotify
     End Function
 
     Private Function yield_WritePreamble() As IEnumerable(Of WriteBuffer)
-        Dim preamble As New List(Of WriteBuffer)
+        Dim packets As New List(Of WriteBuffer)
         If AddPreamble AndAlso Preamble.Count > 0 Then
             ' Ceiling division gives the chunk count: 1 byte makes one chunk, and 65,537 bytes
             ' with a 65,536 buffer make two.
             For i = 0 To CInt(Math.Ceiling((Preamble.Count) / WriteBufferSize)) - 1
                 Dim bytes As IEnumerable(Of Byte) = Preamble.Skip(WriteBufferSize * i).Take(WriteBufferSize)
                 bytes = bytes.Select(Of Byte)(Function(b) b)
-                preamble.Add(New WriteBuffer(WriteBufferSize, bytes))
+                packets.Add(New WriteBuffer(WriteBufferSize, bytes))
             Next
         End If
-        Return preamble
+        Return packets
     End Function
 
     ''' <summary>
@@ -1244,7 +1244,7 @@ Public Class MpsseSpiNotify
         End If
     End Sub
 
-    Public Sub LoadConfiguration(dev As MpsseSpiNotify)
+    Public Overloads Sub LoadConfiguration(dev As MpsseSpiNotify)
         ' Unlike the script overload, this keeps the current step action, delay and comment.
         If dev IsNot Nothing Then
             With dev
@@ -1293,7 +1293,7 @@ Public Class MpsseSpiNotify
         Log(Status)
     End Sub
 
-    Friend Overrides Sub RemoveScript(title As String)
+    Friend Overrides Sub CreateNewScript(title As String)
         If String.IsNullOrEmpty(title) Then Exit Sub
         AppSettings.ScriptRepository.AddScript(title, MpsseBase.DeviceWorkingMode.Spi)
         Status = $"Script added to cache: {title}"
@@ -1307,7 +1307,7 @@ Public Class MpsseSpiNotify
         Log(Status)
     End Sub
 
-    Friend Overrides Sub AddConfiguration()
+    Friend Overrides Sub AddCurrentConfigurationToScript()
         If CurrentScript Is Nothing Then Exit Sub
         Dim scriptbox As New ScriptParamsWindow
         scriptbox.ShowDialog()

@@ -49,12 +49,7 @@ Namespace Global.Hosting
             End Get
         End Property
 
-        ''' <summary>
-        ''' The attribute ties Window types to Create__Instance__ and Dispose__Instance__ by name,
-        ''' so renaming either method breaks the per-window properties.
-        ''' </summary>
-        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never), _
-         Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class WindowCollection
 
             ''' <summary>

@@ -151,5 +151,125 @@ Namespace My.Resources
                 Return ResourceManager.GetString("WMT", resourceCulture)
             End Get
         End Property
+        
+        Friend ReadOnly Property CloseWhileBusyQuestion() As String
+            Get
+                Return ResourceManager.GetString("CloseWhileBusyQuestion", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property CloseWhileBusyQuestionTitle() As String
+            Get
+                Return ResourceManager.GetString("CloseWhileBusyQuestionTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property SpiChannelClosed() As String
+            Get
+                Return ResourceManager.GetString("SpiChannelClosed", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property SpiChannelOpened() As String
+            Get
+                Return ResourceManager.GetString("SpiChannelOpened", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property SpiChannelNotOpened() As String
+            Get
+                Return ResourceManager.GetString("SpiChannelNotOpened", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property CantOpenCloseFtdiChannel() As String
+            Get
+                Return ResourceManager.GetString("CantOpenCloseFtdiChannel", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property FileNotFound() As String
+            Get
+                Return ResourceManager.GetString("FileNotFound", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property Explorer() As String
+            Get
+                Return ResourceManager.GetString("Explorer", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DeletedNMb() As String
+            Get
+                Return ResourceManager.GetString("DeletedNMb", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property numFormat0_000() As String
+            Get
+                Return ResourceManager.GetString("numFormat0_000", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DelTxtFileQuestion() As String
+            Get
+                Return ResourceManager.GetString("DelTxtFileQuestion", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DelTxtFileQuestionTitle() As String
+            Get
+                Return ResourceManager.GetString("DelTxtFileQuestionTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ConfNameInputBox() As String
+            Get
+                Return ResourceManager.GetString("ConfNameInputBox", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property ConfNameInputBoxTitle() As String
+            Get
+                Return ResourceManager.GetString("ConfNameInputBoxTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property RestartPrg() As String
+            Get
+                Return ResourceManager.GetString("RestartPrg", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property RestartPrgTitle() As String
+            Get
+                Return ResourceManager.GetString("RestartPrgTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property RestartPrgErroTitle() As String
+            Get
+                Return ResourceManager.GetString("RestartPrgErroTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property NewScriptTitleQuestion() As String
+            Get
+                Return ResourceManager.GetString("NewScriptTitleQuestion", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property NewScriptTitleQuestionTitle() As String
+            Get
+                Return ResourceManager.GetString("NewScriptTitleQuestionTitle", resourceCulture)
+            End Get
+        End Property
+        
+        Friend ReadOnly Property DefaultNewScriptTitle() As String
+            Get
+                Return ResourceManager.GetString("DefaultNewScriptTitle", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace
