@@ -15,12 +15,14 @@ Public Class Application
 
     Private Sub ReadLanguage()
         Try
-            ' The new file holds only comment lines, so nothing is read back on this run.
+            ' The new file holds only comments and an empty Settings root, so nothing is read back
+            ' on this run.
             If Not AppSettings.ScriptRepository.ScriptFile.Exists Then
                 Using fs = AppSettings.ScriptRepository.ScriptFile.Create()
                     Using sw As New StreamWriter(fs, Text.Encoding.Unicode)
-                        sw.WriteLine("# Language code for user interface. Valid are DE and EN")
-                        sw.WriteLine("# Applies only when locale is not DE or EN")
+                        sw.WriteLine("<!-- Language code for user interface. Valid are DE and EN -->")
+                        sw.WriteLine("<!-- Applies only when locale is not DE or EN -->")
+                        sw.WriteLine("<Settings />")
                     End Using
                 End Using
             Else
@@ -51,7 +53,8 @@ Public Class Application
             End Select
             ' The file is rewritten only when its content differs from the embedded data, so an
             ' identical copy is left untouched.
-            If Not IsFileValid(LanguageFileName, ByteData) Then
+            ' Standard and Custom carry no language data, so the file is left as it is.
+            If ByteData IsNot Nothing AndAlso Not IsFileValid(LanguageFileName, ByteData) Then
                 Using bw As New BinaryWriter(File.Create("user\language.ini"))
                     bw.Write(ByteData)
                 End Using
@@ -63,8 +66,8 @@ Public Class Application
 
     Private Function IsFileValid(FileInfo As FileInfo, ByteData As Byte()) As Boolean
         ' Sizes are compared first, so bytes are read only when the lengths match. True only if
-        ' every byte matches.
-        If FileInfo.Length = ByteData.Count Then
+        ' the file exists and every byte matches.
+        If FileInfo.Exists AndAlso FileInfo.Length = ByteData.Count Then
             Using fs As New FileStream(FileInfo.FullName, FileMode.Open)
                 Using br As New BinaryReader(fs)
                     For i = 0 To ByteData.Count - 1

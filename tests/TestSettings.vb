@@ -22,7 +22,10 @@ Public Class TestSettings
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
     Private Shared Sub WriteFirstSettingsFile()
-        File.WriteAllText(AppSettings.ScriptRepository.ScriptFile.FullName, "<Settings />")
+        File.WriteAllText(AppSettings.ScriptRepository.ScriptFile.FullName,
+                          "<!-- Language code for user interface. Valid are DE and EN -->" & vbCrLf &
+                          "<!-- Applies only when locale is not DE or EN -->" & vbCrLf & "<Settings />" & vbCrLf,
+                          Text.Encoding.Unicode)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -47,7 +47,7 @@ Partial Friend Class ScriptRepository
         Dim settingHex As XmlNodeList
         Dim value As StartupMode
 
-        settingHex = settingsXml.SelectNodes("Settings/SpiHex")
+        settingHex = settingsXml.SelectNodes("Settings/@SpiHex")
         If settingHex.Count > 0 Then
             value = CType(settingHex(0).Value, StartupMode)
         Else
@@ -82,7 +82,7 @@ Partial Friend Class ScriptRepository
         Dim settingHex As XmlNodeList
         Dim value As MpsseBase.DeviceWorkingMode
 
-        settingHex = settingsXml.SelectNodes("Settings/DeviceWorkingMode")
+        settingHex = settingsXml.SelectNodes("Settings/@DeviceWorkingMode")
         If settingHex.Count > 0 Then
             value = CType(settingHex(0).Value, MpsseBase.DeviceWorkingMode)
         Else
@@ -264,7 +264,7 @@ Partial Friend Class ScriptRepository
         settingsXml.PreserveWhitespace = False
         settingsXml.Load(ScriptFile.FullName)
         Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
-        Dim xPath As [String] = [String].Format("Scripts/item[@name='{0}' and @mode='{1}']", title, Convert.ToString(CType(mode, Integer)))
+        Dim xPath As [String] = [String].Format("Settings/item[@name='{0}' and @mode='{1}']", title, Convert.ToString(CType(mode, Integer)))
         Dim foundNodes As XmlNodeList = settingsXml.SelectNodes(xPath)
         If foundNodes.Count > 0 Then
             ' Only the first match is removed. Other items with the same name and mode stay in the
@@ -289,7 +289,7 @@ Partial Friend Class ScriptRepository
         Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
         ' Selecting the name attribute node lets the item be renamed in place by setting its
         ' Value. Any suffix is computed beforehand, from the titles currently in the file.
-        Dim xPath As [String] = [String].Format("Scripts/item[@name='{0}' and @mode='{1}']/@name", oldTitle, Convert.ToString(CType(mode, Integer)))
+        Dim xPath As [String] = [String].Format("Settings/item[@name='{0}' and @mode='{1}']/@name", oldTitle, Convert.ToString(CType(mode, Integer)))
         Dim foundNodes As XmlNodeList = settingsXml.SelectNodes(xPath)
         If foundNodes.Count > 0 Then
             foundNodes(0).Value = newTitle
@@ -419,7 +419,7 @@ Partial Friend Class ScriptRepository
     Friend Shared Sub ExportScript(ByVal title As String, ByVal fileName As String)
         Dim sxml As New XmlDocument()
         sxml.Load(ScriptFile.FullName)
-        Dim ExYTU As XmlNode = sxml.SelectSingleNode([String].Format("Scripts/item[@name='{0}']", title))
+        Dim ExYTU As XmlNode = sxml.SelectSingleNode([String].Format("Settings/item[@name='{0}']", title))
         If ExYTU IsNot Nothing Then
 
             Dim settings As New XmlWriterSettings()
