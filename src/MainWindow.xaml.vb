@@ -477,6 +477,11 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
 
     Private scriptFileInfo As FileInfo
 
+    Private Sub ShowWindowData_Click(sender As Object, e As RoutedEventArgs)
+        Dim wd As New WindowData With {.Owner = Me}
+        wd.Show()
+    End Sub
+
 
 
 

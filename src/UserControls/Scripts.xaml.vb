@@ -30,6 +30,20 @@ Partial Public Class Scripts
         ' or calling this control while it is out of the tree. Mode changes that happen while it
         ' is unloaded are not seen.
         AddHandler AppSettings.ScriptRepository.ModeChanged, AddressOf ScriptRepository_ModeChanged
+        ScriptRepository_ModeChanged(MainWindow.Mode)
+    End Sub
+
+    ''' <summary>
+    ''' The panel works on the selected channel: the list is filled again for it, and the script
+    ''' chosen becomes its CurrentScript.
+    ''' </summary>
+    Private Sub Scripts_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+        ScriptRepository_ModeChanged(MainWindow.Mode)
+    End Sub
+
+    Private Sub ScriptSelector_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+        Dim dev As MpsseBase = TryCast(DataContext, MpsseBase)
+        If dev IsNot Nothing Then dev.CurrentScript = TryCast(ScriptSelector.SelectedItem, Ftdi.FtScript)
     End Sub
 
     Private Sub Scripts_Unloaded(sender As Object,
