@@ -136,6 +136,17 @@ Public Class ConfigurationTests
         Assert.Equal(MpsseBase.DeviceWorkingMode.I2c, ScriptRepository.GetDefaultWorkingMode())
     End Sub
 
+    ''' <summary>The user folder and language.ini of the start, Help, How-to and About texts.</summary>
+    <Fact>
+    Public Sub DataThatTheStartAndHelpReadIsInTheResources()
+        Assert.Equal("user", Global.Raltarex.My.Resources.LoadText)
+        Assert.Contains("Code=DE", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.LoadBinaryBlob))
+        Assert.Contains("Code=EN", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.LoadBinaryStream))
+        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadBinaryAsset)
+        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadBinaryData)
+        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadMessage)
+    End Sub
+
     <Fact>
     Public Sub ScriptTitlesAndHexTextAreChecked()
         Dim mode = MpsseBase.DeviceWorkingMode.Spi

@@ -65,9 +65,13 @@ Public Class SpiTests
         Try
             dev.AddCommand = True
             dev.Command = New List(Of Byte) From {&H9F}
+            ' The received data window follows this event.
+            Dim sender As Object = Nothing
+            AddHandler dev.BytesReceived, Sub(s, e) sender = s
             Read(dev, 3)
             ' The stand-in's slave gives back what it was sent, then &HFF.
             Assert.Equal(New Byte() {&H9F, &HFF, &HFF}, dev.ReceivedBytes)
+            Assert.Same(dev, sender)
         Finally
             dev.CloseChannel()
         End Try
@@ -116,6 +120,23 @@ Public Class SpiTests
             Assert.Equal(pulse.Concat(pulse).Concat(pulse).Concat({CByte(&HFF)}).ToArray(), dev.ReceivedBytes)
         Finally
             dev.CloseChannel()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LogKeepsTheNewestRecordsUntilCleared()
+        Dim dev As New MpsseSpiNotify(-1)
+        Dim kept = MpsseBase.LogMaxSize
+        MpsseBase.LogMaxSize = 3
+        Try
+            For i = 1 To 5
+                dev.Log($"record {i}")
+            Next
+            Assert.Equal({"record 3", "record 4", "record 5"}, dev.LogRecords.Select(Function(r) r.TextRecord.Substring(9)))
+            dev.ClearLog()
+            Assert.Empty(dev.LogRecords)
+        Finally
+            MpsseBase.LogMaxSize = kept
         End Try
     End Sub
 

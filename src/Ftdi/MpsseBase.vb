@@ -167,10 +167,10 @@ Public MustInherit Class MpsseBase
 
 #Region "Log and status"
 
-    Protected Friend Const intRead As String = "Reading..."
-    Protected Friend Const intReaded As String = "Reading finished."
-    Protected Friend Const intWrite As String = "Writing..."
-    Protected Friend Const intWrited As String = "Writing finished."
+    Protected Const intRead As String = "Reading..."
+    Protected Const intReaded As String = "Reading finished."
+    Protected Const intWrite As String = "Writing..."
+    Protected Const intWrited As String = "Writing finished."
     Protected Const DigitFormat As String = "N0"
     Protected Const ByteFormat As String = "X2"
     Protected Const NewSect As String = " "
