@@ -22,6 +22,7 @@ Public Class ScriptScopeWindow
         Me.New()
 
         Me.ScriptFileTitle = title
+        Me.tbTitle.Text = title
         Me.CurrentScript = AppSettings.ScriptRepository.FindScript(title, mode)
         ' The script itself is the DataContext, so the Configs binding in the list resolves
         ' against it.
@@ -54,6 +55,7 @@ Public Class ScriptScopeWindow
         If Not String.IsNullOrEmpty(newTitle) Then
             AppSettings.ScriptRepository.RenameScript(Me.ScriptFileTitle, newTitle, Me.WorkingMode)
             Me.tbTitle.Text = newTitle
+            Me.ScriptFileTitle = newTitle
         End If
     End Sub
 

@@ -63,6 +63,13 @@ Public Class ConfigurationTests
         Dim loaded As New MpsseSpiNotify(1)
         loaded.LoadConfiguration("Sensor", 0)
         Assert.Equal(500000, loaded.ClockFrequency)
+
+        ' A taken title gets a suffix, and the caller (the script scope window) is handed it back.
+        dev.SaveConfiguration("Eeprom")
+        Dim newTitle = "Sensor"
+        ScriptRepository.RenameScript("Eeprom", newTitle, mode)
+        Assert.Equal("Sensor #1", newTitle)
+        Assert.NotNull(ScriptRepository.FindScript(newTitle, mode))
     End Sub
 
     ''' <summary>What AddCurrentConfigurationToScript does once its dialog is confirmed.</summary>

@@ -276,7 +276,7 @@ Partial Friend Class ScriptRepository
     End Sub
 
     Friend Shared Sub RenameScript( _
-            ByVal oldTitle As String, ByVal newTitle As String, _
+            ByVal oldTitle As String, ByRef newTitle As String, _
             ByVal mode As MpsseBase.DeviceWorkingMode)
         Dim count As Integer = ScriptRepository.CountTitles(newTitle, mode)
         If count > 0 Then

@@ -94,6 +94,26 @@ Public Class TabItemContent
         End Try
     End Sub
 
+    Private Sub SelectFileClick(b As Object, e As RoutedEventArgs)
+        Dim dlgOpenFile As New Microsoft.Win32.OpenFileDialog()
+        If dlgOpenFile.ShowDialog().GetValueOrDefault() Then
+            Dim file As New FileInfo(dlgOpenFile.FileName)
+            If Me.FtDevice.DeviceMode = MpsseBase.DeviceWorkingMode.Spi Then
+                CType(Me.FtDevice, MpsseSpiNotify).FileToWrite = file
+            ElseIf Me.FtDevice.DeviceMode = MpsseBase.DeviceWorkingMode.I2c Then
+                CType(Me.FtDevice, MpsseI2cNotify).FileToWrite = file
+            End If
+        End If
+    End Sub
+
+    Private Sub ClearFileClick(b As Object, e As RoutedEventArgs)
+        If Me.FtDevice.DeviceMode = MpsseBase.DeviceWorkingMode.Spi Then
+            CType(Me.FtDevice, MpsseSpiNotify).ClearSelectedFile()
+        ElseIf Me.FtDevice.DeviceMode = MpsseBase.DeviceWorkingMode.I2c Then
+            CType(Me.FtDevice, MpsseI2cNotify).ClearSelectedFile()
+        End If
+    End Sub
+
     Private Function CalcFileSize(fileInfo As FileInfo) As Double
         Return Math.Round(fileInfo.Length / 1024 / 1024, 2)
     End Function
