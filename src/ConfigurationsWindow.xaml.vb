@@ -79,6 +79,7 @@ Partial Public Class ConfigurationsWindow
             AppSettings.ScriptRepository.RemoveScript(ConfigTitleList(SelectedIndex), Mode)
             mssQueryConfigs()
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -95,6 +96,7 @@ Partial Public Class ConfigurationsWindow
                 mssQueryConfigs()
             End If
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 

@@ -94,9 +94,9 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     End Property
     Public ReadOnly Property SelectedFtdiDevice As MpsseBase
         Get
-            ' Returns Nothing while nothing is selected (index -1) or the list is empty, which
-            ' every handler checks before acting.
-            If SelectedDeviceIndex >= 0 AndAlso Devices.Count > 0 Then
+            ' Returns Nothing while nothing is selected (index -1) or the index is past the end of
+            ' the list, which every handler checks before acting.
+            If SelectedDeviceIndex >= 0 AndAlso SelectedDeviceIndex < Devices.Count Then
                 Return Devices(SelectedDeviceIndex)
             End If
             Return Nothing
@@ -292,17 +292,19 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
 
 
     ''' <summary>
-    ''' Runs on the worker thread, so it only fills the shared list and log text. The tabs are
-    ''' rebuilt in RunWorkerCompleted, which BackgroundWorker raises on the thread that started it.
+    ''' Runs on the worker thread, so it only fills a new list and the log text. The list replaces
+    ''' the shared one and the tabs are rebuilt in RunWorkerCompleted, which BackgroundWorker raises
+    ''' on the thread that started it, so the UI thread never reads a list that is being filled.
     ''' </summary>
     Private Sub BwScanDevices_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BwScanDevices.DoWork
+        Dim found As New List(Of MpsseBase)
+        e.Result = found
         Try
-            ' Channels are closed before the list is cleared; once cleared, the old device objects
-            ' can no longer be reached to close them.
+            ' Channels are closed before the list is replaced; once replaced, the old device
+            ' objects can no longer be reached to close them.
             For Each device In Me.Devices
                 device.CloseChannel()
             Next
-            MainWindow.DevicesArr.Clear()
             Dim channelscount As Integer = 0
             Me.DevicesFound = False
 
@@ -312,7 +314,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
                     Me.CommonLog &= String.Format("Found {0} SPI devices.{1}", channelscount, LineBreak)
                     For ndx As Integer = 0 To channelscount - 1
                         Dim newdev As New MpsseSpiNotify(ndx, False)
-                        MainWindow.DevicesArr.Add(newdev)
+                        found.Add(newdev)
                         Me.CommonLog &= String.Format("SPI:{0}: {1}:{2}:{3}{4}", ndx + 1, newdev.NameReadable, newdev.SerialNumber, newdev.DeviceType, LineBreak)
                     Next
                 Case MpsseBase.DeviceWorkingMode.I2c
@@ -320,7 +322,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
                     Me.CommonLog &= String.Format("Found {0} SPI devices.{1}", channelscount, LineBreak)
                     For ndx As Integer = 0 To channelscount - 1
                         Dim newdev As New MpsseI2cNotify(ndx, False)
-                        MainWindow.DevicesArr.Add(newdev)
+                        found.Add(newdev)
                         Me.CommonLog &= String.Format("SPI:{0}: {1}:{2}:{3}{4}", ndx + 1, newdev.NameReadable, newdev.SerialNumber, newdev.DeviceType, LineBreak)
                     Next
             End Select
@@ -336,7 +338,9 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     End Sub
 
     Private Sub BwScanDevices_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BwScanDevices.RunWorkerCompleted
-        ' Runs on the UI thread, after the worker has filled the device list.
+        ' Runs on the UI thread, after the worker has filled the new device list.
+        MainWindow.DevicesArr.Clear()
+        MainWindow.DevicesArr.AddRange(CType(e.Result, List(Of MpsseBase)))
         ShowDevices()
         Me.CommonLog &= LineBreak
     End Sub
@@ -671,7 +675,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     End Sub
 
     Private Sub DeleteScriptEvent(sender As Object, e As RoutedEventArgs)
-        If SelectedFtdiDevice Is Nothing Then Exit Sub
+        If SelectedFtdiDevice Is Nothing OrElse CurrentScript Is Nothing Then Exit Sub
         Dim title As String = CurrentScript.Title
         Try
             SelectedFtdiDevice.DeleteScript(title)

@@ -49,26 +49,27 @@ Public Class ConfigurationTests
         Dim mode = MpsseBase.DeviceWorkingMode.Spi
         Dim dev As New MpsseSpiNotify(0) With {.ClockFrequency = 500000}
         dev.SaveConfiguration("Eeprom")
-        ScriptRepository.RenameScript("Eeprom", "Sensor", mode)
-        Assert.Contains("Sensor", ScriptRepository.GetScriptTitles(mode, True))
+        ' A title may hold an apostrophe.
+        ScriptRepository.RenameScript("Eeprom", "Bob's sensor", mode)
+        Assert.Contains("Bob's sensor", ScriptRepository.GetScriptTitles(mode, True))
         Assert.DoesNotContain("Eeprom", ScriptRepository.GetScriptTitles(mode, True))
 
         Dim exported = Path.Combine(TestSettings.Folder, "Sensor.json")
-        ScriptRepository.ExportScript("Sensor", exported)
-        ScriptRepository.RemoveScript("Sensor", mode)
-        Assert.DoesNotContain("Sensor", ScriptRepository.GetScriptTitles(mode, True))
+        ScriptRepository.ExportScript("Bob's sensor", exported)
+        ScriptRepository.RemoveScript("Bob's sensor", mode)
+        Assert.DoesNotContain("Bob's sensor", ScriptRepository.GetScriptTitles(mode, True))
 
         ScriptRepository.ImportScripts(exported)
-        Assert.Contains("Sensor", ScriptRepository.GetScriptTitles(mode, True))
+        Assert.Contains("Bob's sensor", ScriptRepository.GetScriptTitles(mode, True))
         Dim loaded As New MpsseSpiNotify(1)
-        loaded.LoadConfiguration("Sensor", 0)
+        loaded.LoadConfiguration("Bob's sensor", 0)
         Assert.Equal(500000, loaded.ClockFrequency)
 
         ' A taken title gets a suffix, and the caller (the script scope window) is handed it back.
         dev.SaveConfiguration("Eeprom")
-        Dim newTitle = "Sensor"
+        Dim newTitle = "Bob's sensor"
         ScriptRepository.RenameScript("Eeprom", newTitle, mode)
-        Assert.Equal("Sensor #1", newTitle)
+        Assert.Equal("Bob's sensor #1", newTitle)
         Assert.NotNull(ScriptRepository.FindScript(newTitle, mode))
     End Sub
 
@@ -165,6 +166,13 @@ Public Class ConfigurationTests
         dev.CreateNewScript("Twin")
         dev.CreateNewScript("Twin")
         Assert.Contains("Twin #1", ScriptRepository.GetScriptTitles(mode, False))
+        ' Only the title and its numbered copies count, and a removed copy's number is not reused.
+        dev.CreateNewScript("Twinkle")
+        dev.CreateNewScript("Twin")
+        ScriptRepository.RemoveScript("Twin", mode)
+        dev.CreateNewScript("Twin")
+        Assert.Equal({"Twin #1", "Twin #2", "Twin #3", "Twinkle"},
+                     ScriptRepository.GetScriptTitles(mode, False).Where(Function(t) t.StartsWith("Twin")))
 
         Assert.Throws(Of FormatException)(Function() ScriptRepository.HexToBytes("0A-ZZ"))
     End Sub

@@ -87,7 +87,7 @@ Partial Friend Class ScriptRepository
             value = CType(settingHex(0).Value, MpsseBase.DeviceWorkingMode)
         Else
             SetDefaultWorkingMode(MpsseBase.DeviceWorkingMode.[Spi])
-            value = MpsseBase.DeviceWorkingMode.[None]
+            value = MpsseBase.DeviceWorkingMode.[Spi]
         End If
 
         Return value
@@ -264,7 +264,7 @@ Partial Friend Class ScriptRepository
         settingsXml.PreserveWhitespace = False
         settingsXml.Load(ScriptFile.FullName)
         Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
-        Dim xPath As [String] = [String].Format("Settings/item[@name='{0}' and @mode='{1}']", title, Convert.ToString(CType(mode, Integer)))
+        Dim xPath As [String] = [String].Format("Settings/item[@name={0} and @mode='{1}']", XPathLiteral(title), Convert.ToString(CType(mode, Integer)))
         Dim foundNodes As XmlNodeList = settingsXml.SelectNodes(xPath)
         If foundNodes.Count > 0 Then
             ' Only the first match is removed. Other items with the same name and mode stay in the
@@ -289,7 +289,7 @@ Partial Friend Class ScriptRepository
         Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
         ' Selecting the name attribute node lets the item be renamed in place by setting its
         ' Value. Any suffix is computed beforehand, from the titles currently in the file.
-        Dim xPath As [String] = [String].Format("Settings/item[@name='{0}' and @mode='{1}']/@name", oldTitle, Convert.ToString(CType(mode, Integer)))
+        Dim xPath As [String] = [String].Format("Settings/item[@name={0} and @mode='{1}']/@name", XPathLiteral(oldTitle), Convert.ToString(CType(mode, Integer)))
         Dim foundNodes As XmlNodeList = settingsXml.SelectNodes(xPath)
         If foundNodes.Count > 0 Then
             foundNodes(0).Value = newTitle
@@ -419,7 +419,7 @@ Partial Friend Class ScriptRepository
     Friend Shared Sub ExportScript(ByVal title As String, ByVal fileName As String)
         Dim sxml As New XmlDocument()
         sxml.Load(ScriptFile.FullName)
-        Dim ExYTU As XmlNode = sxml.SelectSingleNode([String].Format("Settings/item[@name='{0}']", title))
+        Dim ExYTU As XmlNode = sxml.SelectSingleNode([String].Format("Settings/item[@name={0}]", XPathLiteral(title)))
         If ExYTU IsNot Nothing Then
 
             Dim settings As New XmlWriterSettings()
@@ -516,8 +516,19 @@ Partial Friend Class ScriptRepository
     End Function
 
     ''' <summary>
-    ''' Counts items of the same mode whose name starts with title. For example, with "Flash" and
-    ''' "Flash #1" present, the count is 2, so the next copy is named "Flash #2".
+    ''' Quotes text as an XPath string literal. XPath has no escape, so text holding both quote
+    ''' marks is joined with concat().
+    ''' </summary>
+    Private Shared Function XPathLiteral(ByVal text As String) As String
+        If Not text.Contains("'") Then Return "'" & text & "'"
+        If Not text.Contains("""") Then Return """" & text & """"
+        Return "concat('" & text.Replace("'", "',""'"",'") & "')"
+    End Function
+
+    ''' <summary>
+    ''' Gives the number for the next copy of title among items of the same mode: one past the
+    ''' highest " #n" in use, or 1 when only the title itself is taken. For example, with "Flash"
+    ''' and "Flash #1" present, the next copy is named "Flash #2"; 0 means the title is free.
     ''' </summary>
     Private Shared Function CountTitles( _
             ByVal title As String, ByVal mode As MpsseBase.DeviceWorkingMode) As Integer
@@ -528,11 +539,12 @@ Partial Friend Class ScriptRepository
                     AndAlso (xe_.@mode = Convert.ToString(CType(mode, Integer))) _
                     AndAlso xe_.@name.StartsWith(title))).[Select](Function(xl) xl.@name)
         Dim count As Integer = 0
-        Dim regex As New Regex([String].Format(".+( #[0-9]+)?", title))
+        Dim regex As New Regex([String].Format("^{0}( #([0-9]+))?$", Regex.Escape(title)))
         Dim itemN As String
         For Each itemN In items
-            If regex.IsMatch(itemN) OrElse itemN.Equals(title) Then
-                count += 1
+            Dim found As Match = regex.Match(itemN)
+            If found.Success Then
+                count = Math.Max(count, If(found.Groups(2).Success, CInt(found.Groups(2).Value) + 1, 1))
             End If
         Next
 

@@ -12,7 +12,7 @@ Namespace Converters
                 Case Raltarex.Ftdi.MpsseBase.ConfigActions.Write
                     Return "Write"
                 Case Raltarex.Ftdi.MpsseBase.ConfigActions.WriteRead
-                    Return "Write&&Read"
+                    Return "Write&Read"
                 Case Else
                     ' Any other value shows as blank rather than throwing.
                     Return ""

@@ -27,7 +27,7 @@ Namespace Converters
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements Windows.Data.IValueConverter.ConvertBack
             Dim hexInput As String = value.ToString.Trim()
             Dim res As New List(Of Byte)
-            Dim re = New Regex("\p{XDigit}{2}")
+            Dim re = New Regex("[0-9A-Fa-f]{2}")
             Dim matches As MatchCollection = re.Matches(hexInput)
             For Each match As Match In matches
                 ' Each match is read as base 16; two hex digits always fit a byte, 00 to FF.

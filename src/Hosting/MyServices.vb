@@ -76,7 +76,13 @@ Namespace Global.Hosting
                     ' The key must be added before construction; adding it after New T() would let
                     ' a re-entrant call pass the ContainsKey test.
                     windowsBeingCreated.Add(GetType(T), Nothing)
-                    result = New T()
+                    Try
+                        result = New T()
+                    Finally
+                        ' Removed once construction ends, whether or not it threw, so the window
+                        ' can be created again after the property is cleared.
+                        windowsBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     ' An existing window is returned unchanged, so the getter yields the same
                     ' object until the field is set to Nothing.

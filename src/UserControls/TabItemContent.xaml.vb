@@ -76,7 +76,7 @@ Public Class TabItemContent
                 dev.Log($"Файл {dev.FileToReadTxt.Name} очищен. ({sz} Мб)")
             End If
         Catch ex As Exception
-
+            dev.Log(ex.Message)
         End Try
     End Sub
 
@@ -90,7 +90,7 @@ Public Class TabItemContent
                 dev.Log($"Файл {dev.FileToReadBin.Name} очищен. ({sz} Мб)")
             End If
         Catch ex As Exception
-
+            dev.Log(ex.Message)
         End Try
     End Sub
 
