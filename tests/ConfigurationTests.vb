@@ -95,11 +95,15 @@ Public Class ConfigurationTests
             dev.ReadBufferSize = 3
             AddStep(dev, MpsseBase.ConfigActions.Write, "send")
             dev.FileToWrite = Nothing
+            dev.SaveReadToBin = True
             AddStep(dev, MpsseBase.ConfigActions.Read, "receive")
             Assert.Equal(2, dev.CurrentScript.Configs.Length)
 
             dev.RunScript()
             Assert.Equal(New Byte() {&H11, &H22, &H33}, dev.ReceivedBytes)
+            ' What the script read is saved once it has run.
+            TestSettings.WaitFor(Function() Not dev.IsSaving)
+            Assert.Equal(New Byte() {&H11, &H22, &H33}, File.ReadAllBytes(dev.FileToReadBin.FullName))
 
             Dim scope As New ScriptRepository
             Dim comments = Function() ScriptRepository.FindScript("Loopback", mode).Configs.Select(Function(c) c.ConfigComment).ToArray()
@@ -111,6 +115,7 @@ Public Class ConfigurationTests
             Assert.Equal({"receive"}, comments())
         Finally
             dev.CloseChannel()
+            dev.FileToReadBin.Delete()
         End Try
     End Sub
 
@@ -122,15 +127,39 @@ Public Class ConfigurationTests
         Try
             Dim stepToWrite As New MpsseI2cNotify(-1) With {.Address = &H50, .FileToWrite = TestSettings.NewFile(&H20, &H7, &H8),
                 .ConfigAction = MpsseBase.ConfigActions.Write}
+            ' Each read step saves what it read; the first save is done before the second read.
             Dim stepToRead As New MpsseI2cNotify(-1) With {.Address = &H50, .AddCommand = True, .Command = New List(Of Byte) From {&H20},
-                .ReadBufferSize = 2, .ConfigAction = MpsseBase.ConfigActions.Read}
-            ScriptRepository.AddI2cScript("Slave memory", {stepToWrite, stepToRead})
+                .ReadBufferSize = 2, .ConfigAction = MpsseBase.ConfigActions.Read, .SaveReadToBin = True, .ConfigDelay = 300}
+            ScriptRepository.AddI2cScript("Slave memory", {stepToWrite, stepToRead, stepToRead})
             dev.CurrentScript = ScriptRepository.GetScripts(mode, False).Single(Function(s) s.Title = "Slave memory")
             dev.RunScript()
             Assert.Equal(New Byte() {&H7, &H8}, dev.ReceivedBytes)
+            TestSettings.WaitFor(Function() Not dev.IsSaving)
+            Assert.Equal(New Byte() {&H7, &H8, &H7, &H8}, File.ReadAllBytes(dev.FileToReadBin.FullName))
         Finally
             dev.CloseChannel()
+            dev.FileToReadBin.Delete()
         End Try
+    End Sub
+
+    ''' <summary>A script run on a channel that is not open: every step reports why it failed.</summary>
+    <Fact>
+    Public Sub ScriptStepsThatFailAreLogged()
+        Dim spi As New MpsseSpiNotify(0)
+        ScriptRepository.AddSpiScript("Closed spi", {New MpsseSpiNotify(-1) With {.FileToWrite = TestSettings.NewFile(1),
+            .ConfigAction = MpsseBase.ConfigActions.WriteRead}})
+        spi.CurrentScript = ScriptRepository.GetScripts(MpsseBase.DeviceWorkingMode.Spi).Single(Function(s) s.Title = "Closed spi")
+        spi.RunScript()
+        Assert.Contains(spi.LogRecords, Function(r) r.TextRecord.Contains("SPI_Write failed"))
+        Assert.Contains(spi.LogRecords, Function(r) r.TextRecord.Contains("SPI_Read failed"))
+
+        Dim i2c As New MpsseI2cNotify(0)
+        ScriptRepository.AddI2cScript("Closed i2c", {New MpsseI2cNotify(-1) With {.Address = &H50, .FileToWrite = TestSettings.NewFile(1),
+            .ConfigAction = MpsseBase.ConfigActions.WriteRead}})
+        i2c.CurrentScript = ScriptRepository.GetScripts(MpsseBase.DeviceWorkingMode.I2c).Single(Function(s) s.Title = "Closed i2c")
+        i2c.RunScript()
+        Assert.Contains(i2c.LogRecords, Function(r) r.TextRecord.Contains("I2C_DeviceWrite failed"))
+        Assert.Contains(i2c.LogRecords, Function(r) r.TextRecord.Contains("I2C_DeviceRead failed"))
     End Sub
 
     <Fact>

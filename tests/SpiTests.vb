@@ -50,8 +50,8 @@ Public Class SpiTests
             Dim lines = File.ReadAllLines(dev.FileToReadTxt.FullName)
             Assert.Equal(2, lines.Length)
             Assert.Equal(String.Concat(expected.Take(16).Select(Function(b) b.ToString("X2") & " ")), lines(0))
-            ' The last line is filled up to BytesPerLine with zeros.
-            Assert.Equal(String.Concat(expected.Skip(16).Concat(New Byte(8) {}).Select(Function(b) b.ToString("X2") & " ")), lines(1))
+            ' The last line holds only the bytes that were read.
+            Assert.Equal(String.Concat(expected.Skip(16).Select(Function(b) b.ToString("X2") & " ")), lines(1))
         Finally
             dev.CloseChannel()
             dev.FileToReadTxt.Delete()

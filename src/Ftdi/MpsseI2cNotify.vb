@@ -647,7 +647,7 @@ Public Class MpsseI2cNotify
 
             ' Writes into whichever stream _currentStreamIndex points at, so a stream must exist
             ' from an earlier BeginRead or RunScript. Otherwise the write throws and the catch
-            ' below leaves this read without effect.
+            ' below reports it.
             _readStreams(_currentStreamIndex).Write(data, 0, data.Length)
             SetReceivedBytes(data)
 
@@ -657,6 +657,9 @@ Public Class MpsseI2cNotify
                 Log("Saving to disk...")
                 SaveLogsWorker = New BackgroundWorker
                 SaveLogsWorker.RunWorkerAsync(_currentStreamIndex)
+                ' The save closes that stream, so the next read goes to a new one.
+                _readStreams.Add(New System.IO.MemoryStream())
+                _currentStreamIndex = _readStreams.Count - 1
             End If
 
             Status = "Ready."
@@ -665,6 +668,8 @@ Public Class MpsseI2cNotify
             ' script.
             Thread.Sleep(ConfigDelay)
         Catch ex As Exception
+            Status = ex.Message
+            Log(ex.Message)
         Finally
             IsReading = False
         End Try
@@ -706,7 +711,8 @@ Public Class MpsseI2cNotify
         Get
             If SaveReadToText Or SaveReadToBin Then
                 For Each stream As MemoryStream In _readStreams
-                    If stream IsNot Nothing Then Return True
+                    ' A saved stream is closed; only an open one holding data waits for a save.
+                    If stream IsNot Nothing AndAlso stream.CanRead AndAlso stream.Length > 0 Then Return True
                 Next
             End If
             Return False
@@ -746,7 +752,7 @@ Public Class MpsseI2cNotify
                     Using file As New FileStream(FileToReadTxt.FullName, FileMode.Append, FileAccess.Write)
                         Using streamWriter As New StreamWriter(file, New System.Text.UTF8Encoding)
                             Dim column As Integer = 0
-                            Do
+                            Do While .Position < .Length
                                 ' A new line is written before every BytesPerLine bytes, including
                                 ' the first. For example, 20 bytes at 16 per line give a blank
                                 ' line, then 16 bytes, then 4. BytesPerLine must be positive; with
@@ -760,7 +766,7 @@ Public Class MpsseI2cNotify
                                 Dim b As Byte = CByte(.ReadByte() And &HFF)
                                 streamWriter.Write(b.ToString("X2") & " ")
                                 column += 1
-                            Loop While .Position < .Length
+                            Loop
                         End Using
                     End Using
                 End With
@@ -777,10 +783,10 @@ Public Class MpsseI2cNotify
                     .Seek(0, SeekOrigin.Begin)
                     Using fileStream As New FileStream(FileToReadBin.FullName, FileMode.Append, FileAccess.Write)
                         Using binaryWriter As New BinaryWriter(fileStream)
-                            Do
+                            Do While .Position < .Length
                                 Dim b As Byte = CByte(.ReadByte() And &HFF)
                                 binaryWriter.Write(b)
-                            Loop While .Position < .Length
+                            Loop
                         End Using
                     End Using
                 End With
@@ -880,7 +886,7 @@ Public Class MpsseI2cNotify
             Progress = 0
             IsWriting = True
             Dim totalNumber As Long = 0
-            Status = "Reading..."
+            Status = "Writing..."
             Dim writes As Integer = CInt(e.Argument)
             Dim count As Integer = 0
             ' Same infinite-cycle rule as reading: zero writes starts count at -1, and
@@ -1046,7 +1052,7 @@ Public Class MpsseI2cNotify
         SyncLock _channelLock
             IsWriting = True
             Progress = 0
-            Status = "Reading..."
+            Status = "Writing..."
 
             Dim length As Long = 0
 
@@ -1055,13 +1061,14 @@ Public Class MpsseI2cNotify
                 length += WriteData(buffer)
                 ReportWriteProgress(1, length, 0)
             Catch ex As Exception
+                Log(ex.Message)
             Finally
                 IsWriting = False
                 Progress = 100
             End Try
 
-            ' The total is logged even after a failure, because the catch is empty and length
-            ' keeps what was counted before the error.
+            ' After a failure, which the catch logs, the total shows what was counted before the
+            ' error.
             Status = "Ready."
             Log(String.Format("Total bytes written: {0}.", length))
             Thread.Sleep(ConfigDelay)
@@ -1303,9 +1310,9 @@ Public Class MpsseI2cNotify
         If CurrentScript IsNot Nothing Then
             Log(String.Format("Running {0} script...", CurrentScript.Title))
 
-            'Create only one memorystream for the whole script (channel).
+            'Create one memorystream for the script (channel); a read that saves starts the next.
             _readStreams.Add(New System.IO.MemoryStream())
-            ' Every configuration in the script writes into this one stream, in list order.
+            ' The configurations write into this stream, in list order, until a save takes it.
             _currentStreamIndex = _readStreams.Count - 1
             For i As Integer = 0 To CurrentScript.Configs.Count - 1
                 RunScriptConfiguration(i)

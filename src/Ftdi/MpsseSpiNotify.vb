@@ -500,6 +500,8 @@ Public Class MpsseSpiNotify
                 ' it.
                 Thread.Sleep(ConfigDelay)
             Catch ex As Exception
+                Status = ex.Message
+                Log(ex.Message)
             Finally
                 IsReading = False
             End Try
@@ -562,7 +564,7 @@ Public Class MpsseSpiNotify
         ' This runs even with both save options off, so the stream is still disposed and its
         ' memory released.
         If SaveReadToText Then count = SaveRecycledText(i)
-        If SaveReadToBin Then SaveRecycledBin(i)
+        If SaveReadToBin Then count = Math.Max(count, SaveRecycledBin(i))
         ' StreamLength is read before DisposeReadCycle clears the slot.
         e.Result = New SaveResult With {.Index = i, .StreamLength = Contents(i).Length, .TextBytes = count}
         DisposeReadCycle(i)
@@ -612,11 +614,12 @@ Public Class MpsseSpiNotify
                     Using fs As New FileStream(FileToReadTxt.FullName, FileMode.Append, FileAccess.Write)
                         Using sw As New StreamWriter(fs, New UTF8Encoding)
                             Do
-                                ' Each line uses a fresh zero-filled array and prints all
-                                ' BytesPerLine entries. Example: 20 bytes at 16 per line give a
-                                ' second line of 4 data bytes and 12 zeros, while count is 20.
+                                ' Each line prints the bytes read for it. Example: 20 bytes at 16
+                                ' per line give a second line of 4 bytes, while count is 20.
                                 Dim bytes(BytesPerLine - 1) As Byte
-                                count += .Read(bytes, 0, BytesPerLine)
+                                Dim readCount As Integer = .Read(bytes, 0, BytesPerLine)
+                                count += readCount
+                                ReDim Preserve bytes(readCount - 1)
                                 If MsbFirst Then
                                     For Each q In bytes
                                         sw.Write(q.ToString(ByteFormat) & NewSect)
@@ -650,7 +653,7 @@ Public Class MpsseSpiNotify
                     .Seek(0, SeekOrigin.Begin)
                     Using fs As New FileStream(FileToReadBin.FullName, FileMode.Append, FileAccess.Write)
                         Using bw As New BinaryWriter(fs)
-                            Do
+                            Do While .Position < .Length
                                 ' ReadByte returns an Integer, and the mask keeps the value in
                                 ' byte range.
                                 Dim value As Byte = (.ReadByte() And &HFF)
@@ -660,7 +663,7 @@ Public Class MpsseSpiNotify
                                     bw.Write(GetReversedByte(value))
                                 End If
                                 count += 1
-                            Loop While .Position < .Length
+                            Loop
                         End Using
                     End Using
                 End With
@@ -776,7 +779,7 @@ Public Class MpsseSpiNotify
         SyncLock ReadWorkerLock
             IsWriting = True
             Progress = 0.0R
-            Status = intRead
+            Status = intWrite
             Dim maxCycles As Integer = CInt(e.Argument)
             Dim i As Integer = 0
             If maxCycles = 0 Then i = -1
@@ -917,7 +920,7 @@ Public Class MpsseSpiNotify
         SyncLock ReadWorkerLock
             Progress = 0.0R
             IsWriting = True
-            Status = intRead
+            Status = intWrite
             Try
                 Dim totalCount As Long = 0
                 Dim preamble = GetPreamble(totalCount)
@@ -926,6 +929,8 @@ Public Class MpsseSpiNotify
                 Status = $"{totalCount} bytes were written."
                 Log($"{totalCount} bytes were written.")
             Catch ex As Exception
+                Status = ex.Message
+                Log(ex.Message)
             Finally
                 IsWriting = False
                 Thread.Sleep(ConfigDelay)
@@ -1030,8 +1035,9 @@ Public Class MpsseSpiNotify
     Private WithEvents GeneratorWorker As BackgroundWorker
 
     Public Sub StartGenerator()
-        ' Reprograms the channel with the generator clock only if that has not been done yet.
-        ' s_Config keeps its values but is no longer what the device runs.
+        ' Reprograms the channel with the generator clock unless that is what it runs now: any
+        ' other InitChannel clears the flag. s_Config keeps its values, and the channel gets them
+        ' back when the generator stops.
         If Not _reInitialized Then InitGeneratorChannel(DefaultPulseLength)
         ' The worker is reused. RunWorkerAsync throws InvalidOperationException while it is still
         ' busy, so the previous run must have finished.
@@ -1063,6 +1069,14 @@ Public Class MpsseSpiNotify
         _reInitialized = True
     End Sub
 
+    ''' <summary>
+    ''' Sends a configuration to the channel. Any but the generator's replaces the generator clock.
+    ''' </summary>
+    Private Shadows Sub InitChannel(config As SpiConfig)
+        MyBase.InitChannel(config)
+        _reInitialized = False
+    End Sub
+
     Private Sub GeneratorWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles GeneratorWorker.DoWork
         IsGenerating = True
         Try
@@ -1087,6 +1101,12 @@ Public Class MpsseSpiNotify
 
     Private Sub GeneratorWorker_RunWorkerCompleted() Handles GeneratorWorker.RunWorkerCompleted
         IsGenerating = False
+        Try
+            ' Later transfers run with the channel's own settings again.
+            InitChannel(s_Config)
+        Catch ex As Exception
+            Log(ex.Message)
+        End Try
         Log("Magnetic field generating was stopped.")
     End Sub
 
@@ -1331,6 +1351,9 @@ Public Class MpsseSpiNotify
         For i = 0 To CurrentScript.Configs.Count - 1
             RunScriptConfiguration(i)
         Next
+        ' The stream is then saved and released as a read pass's is.
+        ReadQueue.Enqueue(New BackgroundWorker With {.Site = New WorkerSite With {.Name = (Contents.Count - 1).ToString}})
+        DoQueue()
     End Sub
 
 #End Region
