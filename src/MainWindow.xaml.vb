@@ -675,7 +675,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     End Sub
 
     Private Sub DeleteScriptEvent(sender As Object, e As RoutedEventArgs)
-        If SelectedFtdiDevice Is Nothing OrElse CurrentScript Is Nothing Then Exit Sub
+        If CurrentScript Is Nothing Then Exit Sub
         Dim title As String = CurrentScript.Title
         Try
             SelectedFtdiDevice.DeleteScript(title)
