@@ -11,10 +11,10 @@ Namespace Global.Hosting
         ''' Each service is reached through its own provider and fetched with GetInstance in the
         ''' matching property below.
         ''' </summary>
-        Private computerProvider As New InstanceHelpers.ThreadLocalInstance(Of Global.Microsoft.VisualBasic.Devices.Computer)
-        Private userProvider As New InstanceHelpers.ThreadLocalInstance(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
-        Private windowsProvider As New InstanceHelpers.ThreadLocalInstance(Of WindowCollection)
-        Private logProvider As New InstanceHelpers.ThreadLocalInstance(Of Global.Microsoft.VisualBasic.Logging.Log)
+        Private computerProvider As New My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Devices.Computer)
+        Private userProvider As New My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
+        Private windowsProvider As New My.MyProject.ThreadSafeObjectProvider(Of WindowCollection)
+        Private logProvider As New My.MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
 
         Friend ReadOnly Property Application() As Global.Raltarex.Application
             Get
