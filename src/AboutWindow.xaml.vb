@@ -26,7 +26,7 @@ Public Class AboutWindow
 
         logo.Source = New Imaging.BitmapImage(New Uri("Program%20Files/about-logo.png", UriKind.Relative))
         logo.Width = 150
-        para.Inlines.Add(My.Resources.LoadMessage())
+        para.Inlines.Add(My.Resources.ScriptHelloWorld())
         ' Height copies Width, so the logo shows as a 150 by 150 square.
         logo.Height = logo.Width
 

@@ -37,7 +37,7 @@ Public Class Application
 
     Private Sub InitializeResourceData()
         Try
-            If Directory.Exists(My.Resources.LoadText()) = False Then IO.Directory.CreateDirectory(My.Resources.LoadText())
+            If Directory.Exists(My.Resources.DefaultDb()) = False Then IO.Directory.CreateDirectory(My.Resources.DefaultDb())
         Catch ex As Exception
         End Try
 
@@ -47,9 +47,9 @@ Public Class Application
             Dim ByteData As Byte() = Nothing
             Select Case [Variant]
                 Case AppSettings.ScriptRepository.StartupMode.German
-                    ByteData = My.Resources.LoadBinaryBlob()
+                    ByteData = My.Resources.icon()
                 Case AppSettings.ScriptRepository.StartupMode.English
-                    ByteData = My.Resources.LoadBinaryStream()
+                    ByteData = My.Resources.logoSmall()
             End Select
             ' The file is rewritten only when its content differs from the embedded data, so an
             ' identical copy is left untouched.

@@ -494,11 +494,11 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     ''' the other's extracted copy.
     ''' </summary>
     Private Sub ShowHelp_Executed(sender As Object, e As Windows.RoutedEventArgs)
-        Dim bin As Byte() = My.Resources.LoadBinaryAsset().ToArray
+        Dim bin As Byte() = My.Resources.dbFile1().ToArray
         ExtractHelpResFile(bin)
     End Sub
     Private Sub ShowHowTo_Executed(sender As Object, e As Windows.RoutedEventArgs)
-        Dim bin As Byte() = My.Resources.LoadBinaryData().ToArray
+        Dim bin As Byte() = My.Resources.dbFile0().ToArray
         ExtractHelpResFile(bin)
     End Sub
 

@@ -176,12 +176,12 @@ Public Class ConfigurationTests
     ''' <summary>The user folder and language.ini of the start, Help, How-to and About texts.</summary>
     <Fact>
     Public Sub DataThatTheStartAndHelpReadIsInTheResources()
-        Assert.Equal("user", Global.Raltarex.My.Resources.LoadText)
-        Assert.Contains("Code=DE", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.LoadBinaryBlob))
-        Assert.Contains("Code=EN", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.LoadBinaryStream))
-        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadBinaryAsset)
-        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadBinaryData)
-        Assert.NotEmpty(Global.Raltarex.My.Resources.LoadMessage)
+        Assert.Equal("user", Global.Raltarex.My.Resources.DefaultDb)
+        Assert.Contains("Code=DE", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.icon))
+        Assert.Contains("Code=EN", Text.Encoding.UTF8.GetString(Global.Raltarex.My.Resources.logoSmall))
+        Assert.NotEmpty(Global.Raltarex.My.Resources.dbFile1)
+        Assert.NotEmpty(Global.Raltarex.My.Resources.dbFile0)
+        Assert.NotEmpty(Global.Raltarex.My.Resources.ScriptHelloWorld)
     End Sub
 
     <Fact>

@@ -49,7 +49,7 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Byte[].
         '''</summary>
-        Friend ReadOnly Property LoadBinaryData() As Byte()
+        Friend ReadOnly Property dbFile0() As Byte()
             Get
                 Dim obj As Object = ResourceManager.GetObject("dbFile0", resourceCulture)
                 Return CType(obj,Byte())
@@ -59,20 +59,20 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Byte[].
         '''</summary>
-        Friend ReadOnly Property LoadBinaryAsset() As Byte()
+        Friend ReadOnly Property dbFile1() As Byte()
             Get
                 Dim obj As Object = ResourceManager.GetObject("dbFile1", resourceCulture)
                 Return CType(obj,Byte())
             End Get
         End Property
         
-        Friend ReadOnly Property LoadText() As String
+        Friend ReadOnly Property DefaultDb() As String
             Get
                 Return ResourceManager.GetString("DefaultDb", resourceCulture)
             End Get
         End Property
         
-        Friend ReadOnly Property LoadCaption() As String
+        Friend ReadOnly Property GetVersionUrl() As String
             Get
                 Return ResourceManager.GetString("GetVersionUrl", resourceCulture)
             End Get
@@ -84,27 +84,27 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property LoadBinaryBlob() As Byte()
+        Friend ReadOnly Property icon() As Byte()
             Get
                 Dim obj As Object = ResourceManager.GetObject("icon", resourceCulture)
                 Return CType(obj,Byte())
             End Get
         End Property
         
-        Friend ReadOnly Property LoadBinaryStream() As Byte()
+        Friend ReadOnly Property logoSmall() As Byte()
             Get
                 Dim obj As Object = ResourceManager.GetObject("logoSmall", resourceCulture)
                 Return CType(obj,Byte())
             End Get
         End Property
         
-        Friend ReadOnly Property LoadTooltip() As String
+        Friend ReadOnly Property Release_Notes() As String
             Get
                 Return ResourceManager.GetString("Release_Notes", resourceCulture)
             End Get
         End Property
         
-        Friend ReadOnly Property LoadMessage() As String
+        Friend ReadOnly Property ScriptHelloWorld() As String
             Get
                 Return ResourceManager.GetString("ScriptHelloWorld", resourceCulture)
             End Get
@@ -122,19 +122,19 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property LoadTitle() As String
+        Friend ReadOnly Property index() As String
             Get
                 Return ResourceManager.GetString("index", resourceCulture)
             End Get
         End Property
         
-        Friend ReadOnly Property LoadHeader() As String
+        Friend ReadOnly Property Keyword() As String
             Get
                 Return ResourceManager.GetString("Keyword", resourceCulture)
             End Get
         End Property
         
-        Friend ReadOnly Property LoadFooter() As String
+        Friend ReadOnly Property TableOfContents() As String
             Get
                 Return ResourceManager.GetString("TableOfContents", resourceCulture)
             End Get
@@ -146,7 +146,7 @@ Namespace My.Resources
             End Get
         End Property
         
-        Friend ReadOnly Property LoadHint() As String
+        Friend ReadOnly Property WMT() As String
             Get
                 Return ResourceManager.GetString("WMT", resourceCulture)
             End Get
