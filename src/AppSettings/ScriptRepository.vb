@@ -43,7 +43,6 @@ Partial Friend Class ScriptRepository
         Dim settingsXml As New XmlDocument()
 
         settingsXml.Load(ScriptFile.FullName)
-        Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
         Dim settingHex As XmlNodeList
         Dim value As StartupMode
 
@@ -63,7 +62,6 @@ Partial Friend Class ScriptRepository
         Dim settingsXml As New XmlDocument
         settingsXml.PreserveWhitespace = True
         settingsXml.Load(ScriptFile.FullName)
-        Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
         Dim hexAttr As XmlAttribute = settingsXml.CreateAttribute("SpiHex")
         hexAttr.Value = CInt(value).ToString()
 
@@ -78,13 +76,12 @@ Partial Friend Class ScriptRepository
         Dim settingsXml As New XmlDocument()
 
         settingsXml.Load(ScriptFile.FullName)
-        Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
-        Dim settingHex As XmlNodeList
+        Dim settingMode As XmlNodeList
         Dim value As MpsseBase.DeviceWorkingMode
 
-        settingHex = settingsXml.SelectNodes("Settings/@DeviceWorkingMode")
-        If settingHex.Count > 0 Then
-            value = CType(settingHex(0).Value, MpsseBase.DeviceWorkingMode)
+        settingMode = settingsXml.SelectNodes("Settings/@DeviceWorkingMode")
+        If settingMode.Count > 0 Then
+            value = CType(settingMode(0).Value, MpsseBase.DeviceWorkingMode)
         Else
             SetDefaultWorkingMode(MpsseBase.DeviceWorkingMode.[Spi])
             value = MpsseBase.DeviceWorkingMode.[Spi]
@@ -99,12 +96,12 @@ Partial Friend Class ScriptRepository
         settingsXml.Load(ScriptFile.FullName)
         Dim settingNode As XmlNode = settingsXml.SelectSingleNode("Settings")
         ' An existing attribute is reused, so the Settings node never holds the attribute twice.
-        Dim hexAttr As XmlAttribute = settingNode.Attributes("DeviceWorkingMode")
-        If hexAttr Is Nothing Then
-            hexAttr = settingsXml.CreateAttribute("DeviceWorkingMode")
-            settingNode.Attributes.Append(hexAttr)
+        Dim modeAttr As XmlAttribute = settingNode.Attributes("DeviceWorkingMode")
+        If modeAttr Is Nothing Then
+            modeAttr = settingsXml.CreateAttribute("DeviceWorkingMode")
+            settingNode.Attributes.Append(modeAttr)
         End If
-        hexAttr.Value = CInt(value).ToString()
+        modeAttr.Value = CInt(value).ToString()
         settingsXml.Save(ScriptFile.FullName)
     End Sub
 
@@ -142,7 +139,7 @@ Partial Friend Class ScriptRepository
                 XDocument.Load(ScriptFile.FullName).Root.Elements().Where(Function(xe_) _
                         (xe_.Name = "item") _
                         AndAlso (CType(xe_.@mode, Integer) = mode) _
-                        AndAlso (xe_.Elements("script").Count() = 1) = singleScript).Select(Function(xl) xl)
+                        AndAlso (xe_.Elements("script").Count() = 1) = singleScript)
 
         Dim ftScripts As FtScript() = New FtScript(items.Count() - 1) {}
 
@@ -214,13 +211,10 @@ Partial Friend Class ScriptRepository
 
         Dim newScriptNode As XElement = New XElement("item")
         newScriptNode.Add(New XAttribute("name", title))
-        ' Queries compare this text with CInt(mode), so the literal must stay equal to the value
-        ' of DeviceWorkingMode.Spi.
-        newScriptNode.Add(New XAttribute("mode", Convert.ToString(1)))
+        newScriptNode.Add(New XAttribute("mode", Convert.ToString(CInt(MpsseBase.DeviceWorkingMode.Spi))))
         Dim s As MpsseSpiNotify
         For Each s In data
-            Dim NS1 As XElement = SpiToXml(s)
-            newScriptNode.Add(NS1)
+            newScriptNode.Add(SpiToXml(s))
         Next
 
         xmlScriptSettings.Root.Add(newScriptNode)
@@ -240,15 +234,14 @@ Partial Friend Class ScriptRepository
 
         Dim newScriptNode As XElement = New XElement("item")
         newScriptNode.Add(New XAttribute("name", title))
-        ' This literal must stay equal to the value of DeviceWorkingMode.I2c, for the same reason.
-        newScriptNode.Add(New XAttribute("mode", Convert.ToString(2)))
+        newScriptNode.Add(New XAttribute("mode", Convert.ToString(CInt(MpsseBase.DeviceWorkingMode.I2c))))
         Dim s As MpsseI2cNotify
         For Each s In data
-            Dim NS1 As XElement = I2cToXml(s)
+            Dim command As XElement = I2cToXml(s)
             ' Unlike the SPI path, each I2C command also carries the script title as a name
             ' attribute.
-            NS1.Add(New XAttribute("name", title))
-            newScriptNode.Add(NS1)
+            command.Add(New XAttribute("name", title))
+            newScriptNode.Add(command)
         Next
 
         xmlScriptSettings.Root.Add(newScriptNode)
@@ -286,7 +279,6 @@ Partial Friend Class ScriptRepository
         Dim settingsXml As New XmlDocument
         settingsXml.PreserveWhitespace = False
         settingsXml.Load(ScriptFile.FullName)
-        Dim settingsXmlElement As XmlElement = settingsXml.DocumentElement
         ' Selecting the name attribute node lets the item be renamed in place by setting its
         ' Value. Any suffix is computed beforehand, from the titles currently in the file.
         Dim xPath As [String] = [String].Format("Settings/item[@name={0} and @mode='{1}']/@name", XPathLiteral(oldTitle), Convert.ToString(CType(mode, Integer)))
@@ -302,18 +294,16 @@ Partial Friend Class ScriptRepository
 
     Friend Sub AddSpiToScript(ByVal title As String, ByVal data As MpsseSpiNotify)
         Dim xe As XDocument = XDocument.Load(ScriptFile.FullName)
-        ' data must be castable to MpsseSpi, otherwise the cast throws InvalidCastException. The
-        ' new command is appended at the end of the first matching item.
+        ' The new command is appended at the end of the first matching item.
         Dim items As IEnumerable(Of XElement) = _
                 xe.Root.Elements().Where(Function(xe_) _
                         (xe_.Name = "item") _
                         AndAlso (xe_.@name = title) _
-                        AndAlso (CType(xe_.@mode, Integer) = CType(CType(data, MpsseSpi).DeviceMode, Integer))).Select(Function(xl) xl)
+                        AndAlso (CType(xe_.@mode, Integer) = CType(data.DeviceMode, Integer)))
 
         If items.Count() > 0 Then
             Dim mainNode As XElement = items(0)
-            Dim xSpiData As XElement = SpiToXml(data)
-            mainNode.Add(xSpiData)
+            mainNode.Add(SpiToXml(data))
             xe.Save(ScriptFile.FullName)
             RaiseEvent ScriptChanged(data.DeviceMode, title)
         End If
@@ -322,18 +312,16 @@ Partial Friend Class ScriptRepository
     Friend Sub AddI2cToScript(ByVal title As String, ByVal data As MpsseI2cNotify)
         Dim xe As XDocument = XDocument.Load(ScriptFile.FullName)
 
-        ' data must be castable to MpsseI2c. The command goes at the end of the first matching
-        ' item.
+        ' The command goes at the end of the first matching item.
         Dim items As IEnumerable(Of XElement) = _
                 xe.Root.Elements().Where(Function(xe_) _
                         (xe_.Name = "item") _
                         AndAlso (xe_.@name = title) _
-                        AndAlso (CType(xe_.@mode, Integer) = CType(CType(data, MpsseI2c).DeviceMode, Integer))).Select(Function(xl) xl)
+                        AndAlso (CType(xe_.@mode, Integer) = CType(data.DeviceMode, Integer)))
 
         If items.Count() > 0 Then
             Dim mainNode As XElement = items(0)
-            Dim xSpiData As XElement = I2cToXml(data)
-            mainNode.Add(xSpiData)
+            mainNode.Add(I2cToXml(data))
             xe.Save(ScriptFile.FullName)
             RaiseEvent ScriptChanged(data.DeviceMode, title)
         End If
@@ -351,7 +339,7 @@ Partial Friend Class ScriptRepository
         Dim items As IEnumerable(Of XElement) = xe.Root.Elements().Where(Function(xe_) _
                 (xe_.Name = "item") _
                 AndAlso (xe_.@name = title) _
-                AndAlso (CType(xe_.@mode, Integer) = mode)).Select(Function(xl) xl)
+                AndAlso (CType(xe_.@mode, Integer) = mode))
 
         If items.Count() > 0 Then
             items(0).Elements("script").ElementAtOrDefault(index).Remove()
@@ -366,7 +354,7 @@ Partial Friend Class ScriptRepository
         Dim items As IEnumerable(Of XElement) = xe.Root.Elements().Where(Function(xe_) _
                 (xe_.Name = "item") _
                 AndAlso (xe_.@name = title) _
-                AndAlso (CType(xe_.@mode, Integer) = mode)).Select(Function(xl) xl)
+                AndAlso (CType(xe_.@mode, Integer) = mode))
 
         If items.Count() > 0 Then
             Dim itm As XElement = items(0)
@@ -393,7 +381,7 @@ Partial Friend Class ScriptRepository
             Dim items As IEnumerable(Of XElement) = xe.Root.Elements().Where(Function(xe_) _
                     (xe_.Name = "item") _
                     AndAlso (xe_.@name = title) _
-                    AndAlso (CType(xe_.@mode, Integer) = mode)).Select(Function(xl) xl)
+                    AndAlso (CType(xe_.@mode, Integer) = mode))
 
             If items.Count() > 0 Then
                 Dim itm As XElement = items(0)
@@ -419,8 +407,8 @@ Partial Friend Class ScriptRepository
     Friend Shared Sub ExportScript(ByVal title As String, ByVal fileName As String)
         Dim sxml As New XmlDocument()
         sxml.Load(ScriptFile.FullName)
-        Dim ExYTU As XmlNode = sxml.SelectSingleNode([String].Format("Settings/item[@name={0}]", XPathLiteral(title)))
-        If ExYTU IsNot Nothing Then
+        Dim itemNode As XmlNode = sxml.SelectSingleNode([String].Format("Settings/item[@name={0}]", XPathLiteral(title)))
+        If itemNode IsNot Nothing Then
 
             Dim settings As New XmlWriterSettings()
             settings.Indent = True
@@ -429,7 +417,7 @@ Partial Friend Class ScriptRepository
             Using xWriter As XmlWriter = XmlWriter.Create(fileName, settings)
                 xWriter.WriteStartDocument()
                 xWriter.WriteStartElement("Export")
-                xWriter.WriteRaw(ExYTU.OuterXml)
+                xWriter.WriteRaw(itemNode.OuterXml)
                 xWriter.WriteEndElement()
             End Using
         End If
@@ -508,7 +496,7 @@ Partial Friend Class ScriptRepository
     Private Shared Function FindScriptElement(ByVal title As String) As XElement
         Dim xe As XDocument = XDocument.Load(ScriptFile.FullName)
         Dim xelms As IEnumerable(Of XElement) = xe.Root.Elements().Where(Function(xe_) _
-                        ((xe_.Name = "item") AndAlso (xe_.@name = title))).Select(Function(xl) xl)
+                        ((xe_.Name = "item") AndAlso (xe_.@name = title)))
 
         ' Indexing a query goes through ElementAtOrDefault, so no match yields Nothing. When the
         ' same title exists in several modes, the first one in file order wins.
@@ -662,7 +650,6 @@ Partial Friend Class ScriptRepository
                 If xeNewScript.@ConfigComment IsNot Nothing Then
                     spi.ConfigComment = xeNewScript.@ConfigComment
                 End If
-                spi = Nothing
             Catch ex As Exception
             End Try
         Next
@@ -787,7 +774,6 @@ Partial Friend Class ScriptRepository
                 If xeNewScript.@ConfigComment IsNot Nothing Then
                     i2c.ConfigComment = xeNewScript.@ConfigComment
                 End If
-                i2c = Nothing
             Catch ex As Exception
             End Try
         Next
@@ -795,9 +781,7 @@ Partial Friend Class ScriptRepository
         Return i2cScript
     End Function
 
-    Private Shared Function SpiToXml(ByVal data As MpsseSpiNotify) As XElement
-        Dim spi As MpsseSpiNotify = _
-                DirectCast(data, MpsseSpiNotify)
+    Private Shared Function SpiToXml(ByVal spi As MpsseSpiNotify) As XElement
         Dim item As XElement = <script
                                    ClockFrequency=<%= spi.ClockFrequency %>
                                    CsActiveLow=<%= Convert.ToByte(spi.CsActiveLow) %>
@@ -848,9 +832,7 @@ Partial Friend Class ScriptRepository
         Return item
     End Function
 
-    Private Shared Function I2cToXml(ByVal data As MpsseI2cNotify) As XElement
-        Dim i2c As MpsseI2cNotify = _
-                DirectCast(data, MpsseI2cNotify)
+    Private Shared Function I2cToXml(ByVal i2c As MpsseI2cNotify) As XElement
         Dim item As XElement = <script
                                    ClockFrequency=<%= i2c.Speed %>
                                    Latency=<%= i2c.Latency %>
