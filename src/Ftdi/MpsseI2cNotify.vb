@@ -982,8 +982,8 @@ Public Class MpsseI2cNotify
         If AddPreamble AndAlso Preamble.Count > 0 Then
             ' WriteBufferSize must be positive. The piece count is the ceiling of Preamble.Count /
             ' WriteBufferSize; for example, 10 / 4 gives 3 pieces.
-            For i As Integer = 0 To CInt(Math.Ceiling(CDbl(Preamble.Count) / CDbl(WriteBufferSize))) - 1
-                Dim data As IEnumerable(Of Byte) = Preamble.Skip(WriteBufferSize * i).Take(WriteBufferSize).Select(Function(h) h)
+            For i As Integer = 0 To CInt(Math.Ceiling(Preamble.Count / WriteBufferSize)) - 1
+                Dim data As IEnumerable(Of Byte) = Preamble.Skip(WriteBufferSize * i).Take(WriteBufferSize)
                 buffers.Add(New ByteChunk(WriteBufferSize, data))
             Next
         End If
@@ -996,24 +996,24 @@ Public Class MpsseI2cNotify
     ''' increment; for example, with 4 writes it reports 0, 25, 50, 75.
     ''' </summary>
     Private Function ReportWriteProgress(ByVal writes As Integer, ByVal numberWritten As Long, ByVal count As Integer) As Integer
-        Dim num As Double
-        Dim num2 As Integer = count
+        Dim percent As Double
+        Dim nextCount As Integer = count
         If writes > 0 Then
-            num2 += 1
-            num = count * 100.0 / writes
+            nextCount += 1
+            percent = count * 100.0 / writes
         Else
-            num = 100
+            percent = 100
         End If
         ' Progress is only reported through a running WriteWorker. When called from WriteOnce with
         ' no background write running, nothing is reported here.
         If WriteWorker IsNot Nothing AndAlso WriteWorker.IsBusy Then
-            WriteWorker.ReportProgress(CInt(num), String.Format("Data written: {0}", numberWritten))
+            WriteWorker.ReportProgress(CInt(percent), String.Format("Data written: {0}", numberWritten))
         End If
-        Return num2
+        Return nextCount
     End Function
 
     Private Function WriteData(ByVal chunk As ByteChunk) As Long
-        Dim num As Long = 0
+        Dim count As Long = 0
         If FileToWrite IsNot Nothing Then
             ' The file is reopened and read from the start on every write cycle, so each cycle
             ' sends the whole file again.
@@ -1022,26 +1022,24 @@ Public Class MpsseI2cNotify
                     ' The first chunk is the leftover preamble plus file bytes, up to
                     ' WriteBufferSize in total. For example, a 2-byte leftover with a size of 4
                     ' takes 2 file bytes.
-                    Dim value As Byte() = binaryReader.ReadBytes(WriteBufferSize - chunk.Count)
-                    chunk.AddRange(value)
-                    num += chunk.Count
+                    chunk.AddRange(binaryReader.ReadBytes(WriteBufferSize - chunk.Count))
+                    count += chunk.Count
                     WriteChunk(chunk)
                     ' Runs at least once even when the file is already exhausted. ReadBytes then
                     ' returns an empty array, and WriteChunk skips empty chunks.
                     Do
-                        Dim array2 As Byte() = binaryReader.ReadBytes(WriteBufferSize)
-                        Dim buffer As ByteChunk = New ByteChunk(WriteBufferSize, array2)
+                        Dim buffer As ByteChunk = New ByteChunk(WriteBufferSize, binaryReader.ReadBytes(WriteBufferSize))
                         WriteChunk(buffer)
-                        num += buffer.Count
+                        count += buffer.Count
                     Loop While fileStream.Position < fileStream.Length AndAlso (WriteWorker Is Nothing OrElse Not WriteWorker.CancellationPending) AndAlso IsOpened
                 End Using
             End Using
         Else
             ' Without a file, only the pending preamble remainder is written. If it is empty,
             ' nothing goes to the bus and 0 is counted.
-            num = WriteChunk(chunk)
+            count = WriteChunk(chunk)
         End If
-        Return num
+        Return count
     End Function
 
     ''' <summary> Writes one time buffer of WriteBufferSize size. </summary>

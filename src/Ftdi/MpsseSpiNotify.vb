@@ -818,7 +818,7 @@ Public Class MpsseSpiNotify
     ''' </summary>
     Private Function GetPreamble(ByRef count As Long) As WriteBuffer
         If AddPreamble AndAlso Preamble.Count > 0 Then
-            Dim preamble = New Queue(Of WriteBuffer)(yield_WritePreamble)
+            Dim preamble = New Queue(Of WriteBuffer)(GetPreamblePackets)
             Do While preamble.Count > 1
                 Dim p = preamble.Dequeue
                 WritePacket(p)
@@ -839,14 +839,13 @@ Public Class MpsseSpiNotify
         Return New WriteBuffer(WriteBufferSize, New Byte() {})
     End Function
 
-    Private Function yield_WritePreamble() As IEnumerable(Of WriteBuffer)
+    Private Function GetPreamblePackets() As IEnumerable(Of WriteBuffer)
         Dim packets As New List(Of WriteBuffer)
         If AddPreamble AndAlso Preamble.Count > 0 Then
             ' Ceiling division gives the chunk count: 1 byte makes one chunk, and 65,537 bytes
             ' with a 65,536 buffer make two.
             For i = 0 To CInt(Math.Ceiling((Preamble.Count) / WriteBufferSize)) - 1
                 Dim bytes As IEnumerable(Of Byte) = Preamble.Skip(WriteBufferSize * i).Take(WriteBufferSize)
-                bytes = bytes.Select(Of Byte)(Function(b) b)
                 packets.Add(New WriteBuffer(WriteBufferSize, bytes))
             Next
         End If
@@ -1057,14 +1056,14 @@ Public Class MpsseSpiNotify
     End Sub
 
     Private Sub InitGeneratorChannel(pulseLength As Integer)
-        Dim neg As New SpiConfig
-        With neg
+        Dim generatorConfig As New SpiConfig
+        With generatorConfig
             ' With the defaults, 1000 Hz and 10 bytes give an 80,000 Hz clock.
             .ClockRate = GetClockTicks(GeneratorFreq, pulseLength)
             .ConfigOptions = SPI_CONFIG_OPTION.CS_ACTIVELOW
             ' Pin 0 sets every direction and value byte to zero.
             .Pin = 0
-            InitChannel(neg)
+            InitChannel(generatorConfig)
         End With
         _reInitialized = True
     End Sub
@@ -1307,8 +1306,7 @@ Public Class MpsseSpiNotify
 
     Private Sub ScriptsCacheMonitor_ScriptChanged(mode As MpsseBase.DeviceWorkingMode, title As String)
         ' The lookup always uses SPI mode, whatever mode is passed.
-        Dim sc = AppSettings.ScriptRepository.FindScript(title, MpsseBase.DeviceWorkingMode.Spi)
-        CurrentScript = sc
+        CurrentScript = AppSettings.ScriptRepository.FindScript(title, MpsseBase.DeviceWorkingMode.Spi)
         Status = "Script was changed."
         Log(Status)
     End Sub
