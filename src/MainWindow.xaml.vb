@@ -456,10 +456,10 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     ''' The prefix is joined directly to the message with no separator. Text goes to the selected
     ''' device's log when there is one, otherwise to the common log.
     ''' </summary>
-    Private Sub LOGException(ex As Exception, Optional preffix As String = "")
+    Private Sub LOGException(ex As Exception, Optional prefix As String = "")
         Dim msg As String = ""
-        If Not String.IsNullOrEmpty(preffix) Then
-            msg &= preffix
+        If Not String.IsNullOrEmpty(prefix) Then
+            msg &= prefix
         End If
         If ex IsNot Nothing Then
             msg &= ex.Message
@@ -514,11 +514,9 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
             ' CreateNewMode throws if the .txt name already exists; that is logged and the viewer
             ' is not started.
             Using fstream As New FileStream(scriptFileInfo.FullName, FileMode.CreateNew)
-                Using fwriter As New BinaryWriter(fstream)
-                    For Each bt In bin
-                        fstream.WriteByte(bt)
-                    Next
-                End Using
+                For Each bt In bin
+                    fstream.WriteByte(bt)
+                Next
             End Using
             Process.Start(scriptFileInfo.FullName)
         Catch ex As Exception
@@ -570,7 +568,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
                 Case "bin"
                     fi = dev.FileToReadBin
             End Select
-            Dim fs As Double = DeleteFile2(fi)
+            Dim fs As Double = DeleteFile(fi)
             If fs > 0 Then
                 dev.Log(String.Format(My.Resources.DeletedNMb, fi.Name, fs.ToString(My.Resources.numFormat0_000)))
             End If
@@ -583,7 +581,7 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     ''' Returns 0 when the file is missing or the user declines. The caller logs only a positive
     ''' size, and the size is taken before deletion.
     ''' </summary>
-    Private Function DeleteFile2(fi As System.IO.FileInfo) As Double
+    Private Function DeleteFile(fi As System.IO.FileInfo) As Double
         If fi IsNot Nothing AndAlso fi.Exists Then
             Dim fs As Double = GetFileSizeMb(fi)
             If MessageBox.Show(My.Resources.DelTxtFileQuestion, My.Resources.DelTxtFileQuestionTitle, MessageBoxButton.YesNo) = MessageBoxResult.Yes Then

@@ -8,7 +8,7 @@ Namespace Validation
             ' Only text that parses as an Integer is range checked; any other text returns valid.
             If Integer.TryParse(value.ToString, input) Then
                 ' Bounds are inclusive: 0 and 30000000 pass, 30000001 fails.
-                If input < 0 OrElse input > 30000000 Then
+                If input < 0 OrElse input > Ftdi.MpsseSpi.MAX_SPI_FREQUENCY Then
                     Return New Windows.Controls.ValidationResult(False, "The programming clock could not exceed the 30MHz or less than 0Hz")
                 End If
             End If
