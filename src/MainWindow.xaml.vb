@@ -263,8 +263,8 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
 
     Private Sub ScriptScope()
         If CurrentScript Is Nothing Then Exit Sub
-        Dim at As New ScriptScopeWindow(CurrentScript.Title, MainWindow.Mode)
-        at.ShowDialog()
+        Dim scopeWindow As New ScriptScopeWindow(CurrentScript.Title, MainWindow.Mode)
+        scopeWindow.ShowDialog()
     End Sub
 
     ''' <summary>
@@ -472,8 +472,8 @@ Partial Public Class MainWindow : Inherits Window : Implements INotifyPropertyCh
     End Sub
     Private Sub ShowAboutWindow_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
         Try
-            Dim am As New AboutWindow
-            am.Show()
+            Dim about As New AboutWindow
+            about.Show()
         Catch ex As Exception
             LOGException(ex)
         End Try

@@ -140,7 +140,6 @@ NoBytes:
             ' Neither the list nor the HexBytes arrays raise change notifications, so the view
             ' must be refreshed explicitly.
             Me.lbReadBuffer.Items.Refresh()
-            caller = Nothing
             Me.lastUpdate = Now
         Catch ex As Exception
             ' stopped reading

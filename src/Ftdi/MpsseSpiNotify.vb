@@ -406,7 +406,7 @@ Public Class MpsseSpiNotify
         End If
     End Sub
 
-    Private ReadWorkerLock As New Object
+    Private ChannelLock As New Object
     Private Contents As New List(Of MemoryStream)
     Private ReadQueue As New Queue(Of BackgroundWorker)
     Private ReadOnly contentsLock As New Object
@@ -414,7 +414,7 @@ Public Class MpsseSpiNotify
     Private Sub ReadWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles ReadWorker.DoWork
         ' Reads, single reads, writes and single writes all take this lock, so only one of them
         ' uses the channel at a time.
-        SyncLock ReadWorkerLock
+        SyncLock ChannelLock
             IsReading = True
             Status = intRead
             Progress = 0.0R
@@ -476,7 +476,7 @@ Public Class MpsseSpiNotify
     ''' Reads byte from the channel once.
     ''' </summary>
     Public Overrides Sub ReadOnce()
-        SyncLock ReadWorkerLock
+        SyncLock ChannelLock
             Try
                 Progress = 0.0R
                 IsReading = True
@@ -776,7 +776,7 @@ Public Class MpsseSpiNotify
     End Sub
 
     Private Sub WriteWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles WriteWorker.DoWork
-        SyncLock ReadWorkerLock
+        SyncLock ChannelLock
             IsWriting = True
             Progress = 0.0R
             Status = intWrite
@@ -916,7 +916,7 @@ Public Class MpsseSpiNotify
     ''' Writes byte to the channel once.
     ''' </summary>
     Public Overrides Sub WriteOnce()
-        SyncLock ReadWorkerLock
+        SyncLock ChannelLock
             Progress = 0.0R
             IsWriting = True
             Status = intWrite

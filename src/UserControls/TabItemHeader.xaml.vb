@@ -56,8 +56,8 @@ Partial Public Class TabItemHeader
     Private Sub DeviceInfo_Click(sender As Object,
                                 e As RoutedEventArgs)
         ' Owner keeps the dialog tied to the main window. ShowDialog blocks until it closes.
-        Dim ntb As New InfoWindow(Me._devIndex) With {.Owner = Application.Current.MainWindow}
-        ntb.ShowDialog()
+        Dim infoDialog As New InfoWindow(Me._devIndex) With {.Owner = Application.Current.MainWindow}
+        infoDialog.ShowDialog()
     End Sub
 
 End Class
